@@ -571,7 +571,7 @@ Public Class UCTabProject
         If Not Dispatcher.CheckAccess() Then
             Try
                 Dispatcher.Invoke(New L0BasicTabContent.InWrongThreadDelegate(AddressOf InitDataGrid))
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
             End Try
         Else
             SelectPositionsToOverview()
