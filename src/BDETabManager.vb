@@ -1330,10 +1330,10 @@ Public Class BDETabManager
         Public Initialized As Boolean = False
         Public ReadOnly Property TabControl() As TabControl
             Get
-                ' Only Left and Right return a control. Every other location logs and returns
-                ' Nothing, and callers such as moveTabItemToWawiTabControl then refuse the move.
+                ' Left, Right and the detached locations return their control. None logs and
+                ' returns Nothing, and callers such as moveTabItemToWawiTabControl then refuse the move.
                 Select Case Location
-                    Case TabLocation.Left
+                    Case TabLocation.Left, TabLocation.DetachedShared, TabLocation.DetachedSingle
                         Return Me._tabControl
                     Case TabLocation.Right
                         Return Me._tabControl
@@ -1475,10 +1475,40 @@ Public Class BDETabManager
                             Return True
                         End If
                     End If
+                    If IsNothing(targetTabControlWawi) Then targetTabControlWawi = createDetachedTabControl(newLocation)
 
             End Select
             Return moveTabItemToWawiTabControl(tabIt, targetTabControlWawi)
         End If
+    End Function
+
+    ''' <summary>
+    ''' Opens a window with a new TabControl for detached tabs, served by the main ribbon. The window
+    ''' closes when its last tab leaves, and closing it docks its tabs back on the left.
+    ''' </summary>
+    Private Function createDetachedTabControl(location As TabLocation) As WawiTabControl
+        Dim detachedTabControl As New TabControl With {.Name = "T" & location.ToString & _tabControls.Count}
+        Dim detachedWindow As New Window With {.Title = "QualaLia", .Width = 1000, .Height = 700, .Content = detachedTabControl, .AllowDrop = True, .Owner = CType(_globalwindow, Window)}
+        Dim detachedWawi As New WawiTabControl(location, detachedTabControl, tabctrlLeft.RibbonWiwamed)
+        _tabControls.Add(detachedWawi)
+        initWawiTabControl(detachedWawi)
+        ' The main ribbon's clicks are already delegated once; the new control must not do it again.
+        RemoveHandler tabctrlLeft.RibbonWiwamed.RibbonButtonClickRequested, AddressOf delegateRibbonButtonEvents
+        RemoveHandler tabctrlLeft.RibbonWiwamed.QuickAccessMenuClickRequested, AddressOf handleQuickAccessMenuClick
+        Dim isClosing As Boolean = False
+        AddHandler CType(detachedTabControl.Items, System.Collections.Specialized.INotifyCollectionChanged).CollectionChanged,
+            Sub()
+                If detachedTabControl.Items.Count = 0 AndAlso Not isClosing Then detachedWindow.Close()
+            End Sub
+        AddHandler detachedWindow.Closing,
+            Sub()
+                isClosing = True
+                For Each item As TabItem In detachedTabControl.Items.Cast(Of TabItem).ToList
+                    moveTabItem(item, TabLocation.Left)
+                Next
+            End Sub
+        detachedWindow.Show()
+        Return detachedWawi
     End Function
 
     ''' <summary>
