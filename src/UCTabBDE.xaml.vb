@@ -198,6 +198,7 @@ Public Class UCTabBDE
 
 
             dgReadOnlyProjects.ItemsSource = dgvOverView
+            dgProjects.ItemsSource = dgvOverView
             dgReadOnlyProjects.SelectedIndex = 0
 
             toggleButtons()
@@ -434,7 +435,7 @@ Public Class UCTabBDE
                 LogManager.logDebug(workingTime.translatedDocumentName & " WAS NOT MODIFIED -> clockOutPause won't save.", True, Nothing)
             End If
             If workingTime.Save.HasValue Then
-                If Not workingTime.parentWorkingTime.editMode OrElse workingTime.parentWorkingTime.Save.HasValue Then LogManager.logInfo(baseUser.fullName & ": " & If(workingTime.paidPause, "Andere Tätigkeit", "Pause") & "  beendet um " & workingTime.startTime.ToString("HH:mm"), True, True)
+                If Not workingTime.parentWorkingTime.editMode OrElse workingTime.parentWorkingTime.Save.HasValue Then LogManager.logInfo(baseUser.fullName & ": " & If(workingTime.paidPause, "Andere Tätigkeit", "Pause") & "  beendet um " & workingTime.endTime.Value.ToString("HH:mm"), True, True)
             Else
                 workingTime.CancelEdit(workingTime)
             End If
@@ -543,8 +544,10 @@ Public Class UCTabBDE
                 End If
                 ' Decimal.Parse uses the current culture. Non-numeric input throws, and the catch
                 ' below logs it.
+                ' An updated booking replaces its earlier amount on the position.
+                Dim previousAmount As Decimal = projWorkingTime.amount
                 projWorkingTime.amount = Decimal.Parse(txtProjBookingPosAmount.Text)
-                projPos.amount += projWorkingTime.amount
+                projPos.amount += projWorkingTime.amount - previousAmount
                 projWorkingTime.scrapAmount = Decimal.Parse(txtProjBookingPosScrapAmount.Text)
                 projWorkingTime.projectPosition = projPos
                 projWorkingTime.workingTime = workingTime
@@ -579,6 +582,7 @@ Public Class UCTabBDE
             If Not IsNothing(proWrkTime.workingTime) AndAlso proWrkTime.workingTime.projectWorkingTimeList.Contains(proWrkTime) Then
                 Dim list = proWrkTime.workingTime.projectWorkingTimeList
                 list.Remove(proWrkTime)
+                If Not IsNothing(proWrkTime.projectPosition) Then proWrkTime.projectPosition.amount -= proWrkTime.amount
                 proWrkTime.workingTime.projectWorkingTimeList = list
                 dgProjectPosBookings.ItemsSource = Nothing
                 dgProjectPosBookings.ItemsSource = proWrkTime.workingTime.projectWorkingTimeList.FindAll(Function(x) Not x.ID.HasValue)
@@ -627,10 +631,11 @@ Public Class UCTabBDE
                 End If
                 gridObjList.Add(workingTime)
                 ' When the committed time is a child, its still-open parent is given the same end
-                ' time.
+                ' time and is saved with it.
                 If Not IsNothing(workingTime.parentWorkingTime) AndAlso Not workingTime.parentWorkingTime.hasEndTime Then
                     workingTime.parentWorkingTime.BeginEdit(baseUser)
                     workingTime.parentWorkingTime.endTime = workingTime.endTime
+                    gridObjList.Add(workingTime.parentWorkingTime)
                 End If
                 If Not IsNothing(workingTime.childWorkingTimeList) Then
                     For Each pause In workingTime.childWorkingTimeList
@@ -643,9 +648,11 @@ Public Class UCTabBDE
                         End If
                     Next
                 End If
-                If Not IsNothing(workingTime.projectWorkingTimeList) Then
-                    gridObjList.AddRange(workingTime.projectWorkingTimeList)
-                    For Each projWtime In workingTime.projectWorkingTimeList
+                ' Bookings made during a pause sit on the parent working time (see addProjectBooking).
+                Dim bookedWorkingTime = If(workingTime.parentWorkingTime, workingTime)
+                If Not IsNothing(bookedWorkingTime.projectWorkingTimeList) Then
+                    gridObjList.AddRange(bookedWorkingTime.projectWorkingTimeList)
+                    For Each projWtime In bookedWorkingTime.projectWorkingTimeList
                         If Not IsNothing(projWtime.projectPosition) Then
                             If Not gridObjList.Contains(projWtime.projectPosition) Then gridObjList.Add(projWtime.projectPosition)
                             If Not gridObjList.Contains(projWtime.projectPosition.project) Then gridObjList.Add(projWtime.projectPosition.project)
