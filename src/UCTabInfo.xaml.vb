@@ -188,7 +188,7 @@ Partial Public Class UCTabInfo
     Private Sub btnManualUpdateCheck_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnManualUpdateCheck.Click
         ' The button stays disabled for the life of this control, since nothing here enables it
         ' again.
-        openRelatedTabPageByTag(GlobalWindow, ACLs.ACLResource.TagResource.UpdateService.ToString, Nothing)
+        openRelatedTabPageByTag(GlobalWindow, ACLs.ACLResource.TagResource.RbUpdate.ToString, Nothing)
         btnManualUpdateCheck.IsEnabled = False
     End Sub
 
