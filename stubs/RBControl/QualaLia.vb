@@ -119,6 +119,15 @@ Namespace CustomerProgramming.QualaLia
             End Set
         End Property
 
+        Public Property bdeUserID As Integer?
+            Get
+                Return GetValue(Of Integer?)("bdeUserID")
+            End Get
+            Set(value As Integer?)
+                SetValue("bdeUserID", value)
+            End Set
+        End Property
+
         Public Property startTime As Date
             Get
                 Return GetValue(Of Date)("startTime")
@@ -251,10 +260,13 @@ Namespace CustomerProgramming.QualaLia
             End Set
         End Property
 
-        Public ReadOnly Property projectPositionID As Integer?
+        Public Property projectPositionID As Integer?
             Get
                 Return GetValue(Of Integer?)("projectPositionID")
             End Get
+            Set(value As Integer?)
+                SetValue("projectPositionID", value)
+            End Set
         End Property
 
         Public Property workingTime As WorkingTime
