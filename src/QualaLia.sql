@@ -24,12 +24,18 @@ INSERT INTO Dictionary VALUES (1, 'QualaLia.Workspace', 'Fräsen'), (2, 'QualaLi
 INSERT INTO Users VALUES (1, 'admin', 'Anna Admin', 'AA', '1234', 1), (2, 'mmuster', 'Max Muster', 'MM', '5678', 0);
 INSERT INTO Customer VALUES (1, 'Muster Metallbau GmbH', 'Musterstadt');
 INSERT INTO Mandate VALUES (1, 1, 'Auftrag Gehäuse', 0);
-INSERT INTO MandatePosition VALUES (1, 1, 1, 'Gehäuse Typ A', 100, 0, 0, 0), (2, 1, 2, 'Gehäuse Typ B', 50, 0, 0, 0), (3, 1, 3, 'Deckel', 20, 0, 0, 0);
+INSERT INTO MandatePosition VALUES (1, 1, 1, 'Gehäuse Typ A', 100, 0, 0, 0), (2, 1, 2, 'Gehäuse Typ B', 50, 0, 0, 0), (3, 1, 3, 'Deckel', 20, 0, 0, 0),
+  (4, 1, 4, 'Halter (storniert)', 20, 0, 0, 1);
 INSERT INTO Article VALUES (1, 'Gehäuse', 'Kanten entgraten', 'gehaeuse.jpg');
 INSERT INTO ArticleExtraFields VALUES (1, 1, 'Mit Schutzfolie verpacken');
 INSERT INTO ProjectTemplate VALUES (1, 'Gehäusefertigung', 1, 1);
 INSERT INTO ProjectTemplatePosition VALUES (1, 1, 1, 'Fräsen', 1), (2, 1, 2, 'Montage', 2);
 INSERT INTO Project VALUES (1, 'Gehäuse Typ A', 'Serie 2027', NULL, 1, 1, 1, 1, 100, 0, date('now', '+14 days'), 0, 0),
-  (2, 'Gehäuse Typ B', 'Muster', NULL, 1, 1, 2, 1, 60, 0, date('now', '+7 days'), 0, 0);
+  (2, 'Gehäuse Typ B', 'Muster', NULL, 1, 1, 2, 1, 60, 0, date('now', '+7 days'), 0, 0),
+  (3, 'Halter', NULL, NULL, 1, 1, 4, NULL, 25, 0, date('now', '+21 days'), 0, 0);
 INSERT INTO ProjectPosition VALUES (1, 1, 1, 'Fräsen', NULL, 40, 100, 0, 0, 1), (2, 1, 2, 'Montage', NULL, 30, 100, 0, 0, 2),
   (3, 2, 1, 'Fräsen', NULL, 0, 60, 0, 0, 1), (4, 2, 2, 'Montage', NULL, 0, 60, 0, 0, 2);
+-- Max Muster forgot to clock out yesterday; a booking of his from the day before waits for scrap approval.
+INSERT INTO WorkingTime VALUES (1, 2, datetime('now', 'localtime', 'start of day', '-1 day', '+7 hours'), NULL, 2, NULL, 0),
+  (2, 2, datetime('now', 'localtime', 'start of day', '-2 days', '+7 hours'), datetime('now', 'localtime', 'start of day', '-2 days', '+15 hours'), 2, NULL, 0);
+INSERT INTO ProjectWorkingTime VALUES (1, 2, 2, 30, 3, NULL);

@@ -28,17 +28,20 @@ Namespace DBs
         Public Shared Function openConnection() As SqliteConnection
             Dim builder As New SqliteConnectionStringBuilder(Configs.QualaLiaConfig.ConnectionString)
             Dim file As String = dataSource(builder.ConnectionString)
-            Dim isNew As Boolean = Not IO.File.Exists(file)
             builder.DataSource = file
-            Dim connection As New SqliteConnection(builder.ConnectionString)
-            connection.Open()
-            If isNew Then
-                Using cmd = connection.CreateCommand()
-                    cmd.CommandText = IO.File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "QualaLia.sql"))
-                    cmd.ExecuteNonQuery()
-                End Using
-            End If
-            Return connection
+            ' One creation at a time: sign-in may open the database from another thread.
+            SyncLock GetType(DataBaseManager)
+                Dim isNew As Boolean = Not IO.File.Exists(file)
+                Dim connection As New SqliteConnection(builder.ConnectionString)
+                connection.Open()
+                If isNew Then
+                    Using cmd = connection.CreateCommand()
+                        cmd.CommandText = IO.File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "QualaLia.sql"))
+                        cmd.ExecuteNonQuery()
+                    End Using
+                End If
+                Return connection
+            End SyncLock
         End Function
 
         Public Shared Function isDBOnline(connectionString As String) As Boolean
