@@ -227,7 +227,7 @@ Public Class BaseClassData
             For Each obj In newOnes
                 obj.values.Remove(obj.tableName & "ID")
             Next
-            LogManager.logError(ex, "Speichern fehlgeschlagen: " & ex.Message, False)
+            LogManager.logError(ex, "Speichern fehlgeschlagen: " & ex.Message, True)
             Return False
         End Try
         For Each obj In toSave
