@@ -19,12 +19,6 @@ Public Class BaseClassData
     Private _editMode As Boolean
     Private _editedByObject As BaseClassData
 
-    Public Sub New()
-    End Sub
-
-    Public Sub New(createNew As Boolean)
-    End Sub
-
     Public ReadOnly Property tableName As String
         Get
             Return ObjectCreationManager.tableOf(Me.GetType)
