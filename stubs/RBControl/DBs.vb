@@ -77,7 +77,13 @@ Namespace DBs
             Return columnNames(table, "upper(type) = 'TEXT'")
         End Function
 
+        ''' <summary>Column names by table and condition; the schema does not change while the program runs.</summary>
+        Private Shared ReadOnly columnCache As New Dictionary(Of String, List(Of String))
+
         Private Shared Function columnNames(table As String, condition As String) As List(Of String)
+            SyncLock columnCache
+                If columnCache.ContainsKey(table & "|" & condition) Then Return columnCache(table & "|" & condition)
+            End SyncLock
             Dim columns As New List(Of String)
             Using connection = openConnection(), cmd = connection.CreateCommand()
                 cmd.CommandText = "SELECT name FROM pragma_table_info($t) WHERE " & condition
@@ -88,6 +94,9 @@ Namespace DBs
                     End While
                 End Using
             End Using
+            SyncLock columnCache
+                columnCache(table & "|" & condition) = columns
+            End SyncLock
             Return columns
         End Function
 

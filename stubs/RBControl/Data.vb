@@ -126,6 +126,13 @@ Public Class BaseClassData
         refs(name) = parent
     End Sub
 
+    ''' <summary>Loads the rows that belong to this object ($p0 is its ID), each pointing back at it.</summary>
+    Protected Function loadChildren(Of T As BaseClassData)(where As String, parentName As String) As List(Of T)
+        Dim children = ObjectCreationManager.loadList(GetType(T), where, If(ID, -1)).Cast(Of T).ToList
+        children.ForEach(Sub(c) c.attach(parentName, Me))
+        Return children
+    End Function
+
     Friend Sub fill(reader As SqliteDataReader)
         For i As Integer = 0 To reader.FieldCount - 1
             values(reader.GetName(i)) = norm(reader.GetValue(i))

@@ -40,8 +40,7 @@ Namespace CustomerProgramming.QualaLia
         Private ReadOnly Property openWorkingTimes As List(Of WorkingTime)
             Get
                 If _openWorkingTimes Is Nothing Then
-                    _openWorkingTimes = ObjectCreationManager.loadList(GetType(WorkingTime), "bdeUserID = $p0 AND parentWorkingTimeID IS NULL AND endTime IS NULL ORDER BY startTime", If(ID, -1)).Cast(Of WorkingTime).ToList
-                    _openWorkingTimes.ForEach(Sub(w) w.attach("bdeUser", Me))
+                    _openWorkingTimes = loadChildren(Of WorkingTime)("bdeUserID = $p0 AND parentWorkingTimeID IS NULL AND endTime IS NULL ORDER BY startTime", "bdeUser")
                 End If
                 Return _openWorkingTimes
             End Get
@@ -190,8 +189,7 @@ Namespace CustomerProgramming.QualaLia
         Public ReadOnly Property childWorkingTimeList As List(Of WorkingTime)
             Get
                 If _childWorkingTimeList Is Nothing Then
-                    _childWorkingTimeList = ObjectCreationManager.loadList(GetType(WorkingTime), "parentWorkingTimeID = $p0 ORDER BY startTime", If(ID, -1)).Cast(Of WorkingTime).ToList
-                    _childWorkingTimeList.ForEach(Sub(p) p.attach("parentWorkingTime", Me))
+                    _childWorkingTimeList = loadChildren(Of WorkingTime)("parentWorkingTimeID = $p0 ORDER BY startTime", "parentWorkingTime")
                 End If
                 Return _childWorkingTimeList
             End Get
@@ -209,8 +207,7 @@ Namespace CustomerProgramming.QualaLia
         End Property
 
         Public Sub reloadPositions()
-            _projectWorkingTimeList = ObjectCreationManager.loadList(GetType(ProjectWorkingTime), "workingTimeID = $p0", If(ID, -1)).Cast(Of ProjectWorkingTime).ToList
-            _projectWorkingTimeList.ForEach(Sub(b) b.attach("workingTime", Me))
+            _projectWorkingTimeList = loadChildren(Of ProjectWorkingTime)("workingTimeID = $p0", "workingTime")
         End Sub
     End Class
 
@@ -507,8 +504,7 @@ Namespace CustomerProgramming.QualaLia
         Public ReadOnly Property projectPositions As List(Of ProjectPosition)
             Get
                 If _projectPositions Is Nothing Then
-                    _projectPositions = ObjectCreationManager.loadList(GetType(ProjectPosition), "projectID = $p0 ORDER BY position", If(ID, -1)).Cast(Of ProjectPosition).ToList
-                    _projectPositions.ForEach(Sub(p) p.attach("project", Me))
+                    _projectPositions = loadChildren(Of ProjectPosition)("projectID = $p0 ORDER BY position", "project")
                 End If
                 Return _projectPositions
             End Get
