@@ -16,6 +16,8 @@ Public Class BaseClassData
     Private refs As New Dictionary(Of String, BaseClassData)(StringComparer.OrdinalIgnoreCase)
     Private snapshot As Dictionary(Of String, Object)
     Private refSnapshot As Dictionary(Of String, BaseClassData)
+    ''' <summary>The objects loaded together with this one, by type and ID: one object per row.</summary>
+    Private loadedTogether As New Dictionary(Of String, BaseClassData)
     Private _editMode As Boolean
     Private _editedByObject As BaseClassData
 
@@ -109,7 +111,7 @@ Public Class BaseClassData
         If GetType(T) Is GetType(Dictionary) Then
             loaded = Dictionary.fullDictionaryList("", False).Find(Function(x) x.ID = refID)
         Else
-            loaded = ObjectCreationManager.getObjectByID(refID.Value, GetType(T), "")
+            loaded = ObjectCreationManager.loadList(loadedTogether, GetType(T), "[" & ObjectCreationManager.tableOf(GetType(T)) & "ID] = $p0", {refID}).FirstOrDefault()
         End If
         refs(name) = loaded
         Return CType(loaded, T)
@@ -128,16 +130,24 @@ Public Class BaseClassData
 
     ''' <summary>Loads the rows that belong to this object ($p0 is its ID), each pointing back at it.</summary>
     Protected Function loadChildren(Of T As BaseClassData)(where As String, parentName As String) As List(Of T)
-        Dim children = ObjectCreationManager.loadList(GetType(T), where, If(ID, -1)).Cast(Of T).ToList
+        Dim children = ObjectCreationManager.loadList(loadedTogether, GetType(T), where, {If(ID, -1)}).Cast(Of T).ToList
         children.ForEach(Sub(c) c.attach(parentName, Me))
         Return children
     End Function
 
-    Friend Sub fill(reader As SqliteDataReader)
+    ''' <summary>The object of a row among the objects loaded together; a row not loaded yet is filled in and joins them.</summary>
+    Friend Shared Function fromRow(objectType As Type, reader As SqliteDataReader, together As Dictionary(Of String, BaseClassData)) As BaseClassData
+        Dim key As String = objectType.Name & ":" & reader(ObjectCreationManager.tableOf(objectType) & "ID").ToString
+        Dim obj As BaseClassData = Nothing
+        If together.TryGetValue(key, obj) Then Return obj
+        obj = CType(Activator.CreateInstance(objectType), BaseClassData)
         For i As Integer = 0 To reader.FieldCount - 1
-            values(reader.GetName(i)) = norm(reader.GetValue(i))
+            obj.values(reader.GetName(i)) = norm(reader.GetValue(i))
         Next
-    End Sub
+        obj.loadedTogether = together
+        together(key) = obj
+        Return obj
+    End Function
 #End Region
 
 #Region "Edit protocol"
@@ -249,7 +259,9 @@ Public Class BaseClassData
             values(r.Key & "ID") = CDbl(r.Value.ID.Value)
         Next
         Dim columns = DataBaseManager.columnsOf(tableName)
-        Dim names = values.Keys.Where(Function(k) columns.Contains(k) AndAlso Not k.Equals(key, StringComparison.OrdinalIgnoreCase)).ToList
+        ' A stored row gets only the values changed since BeginEdit, so that other edits of the row stay.
+        Dim names = values.Keys.Where(Function(k) columns.Contains(k) AndAlso Not k.Equals(key, StringComparison.OrdinalIgnoreCase) AndAlso
+                                          (Not ID.HasValue OrElse Not snapshot.ContainsKey(k) OrElse Not Object.Equals(values(k), snapshot(k)))).ToList
         Using cmd = connection.CreateCommand()
             cmd.Transaction = transaction
             For i As Integer = 0 To names.Count - 1
@@ -307,6 +319,11 @@ Public Class ObjectCreationManager
 
     ''' <summary>Selects the rows of a type's table that match a WHERE clause; $p0, $p1 ... are the parameters.</summary>
     Public Shared Function loadList(objectType As Type, where As String, ParamArray parameters As Object()) As List(Of BaseClassData)
+        Return loadList(New Dictionary(Of String, BaseClassData), objectType, where, parameters)
+    End Function
+
+    ''' <summary>Loads rows as objects of an earlier load: a row already loaded with it is that same object.</summary>
+    Friend Shared Function loadList(together As Dictionary(Of String, BaseClassData), objectType As Type, where As String, parameters As Object()) As List(Of BaseClassData)
         Dim result As New List(Of BaseClassData)
         Using connection = DataBaseManager.openConnection(), cmd = connection.CreateCommand()
             cmd.CommandText = "SELECT * FROM [" & tableOf(objectType) & "] WHERE " & where
@@ -315,9 +332,7 @@ Public Class ObjectCreationManager
             Next
             Using reader = cmd.ExecuteReader()
                 While reader.Read()
-                    Dim obj = CType(Activator.CreateInstance(objectType), BaseClassData)
-                    obj.fill(reader)
-                    result.Add(obj)
+                    result.Add(BaseClassData.fromRow(objectType, reader, together))
                 End While
             End Using
         End Using

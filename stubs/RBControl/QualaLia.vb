@@ -242,15 +242,9 @@ Namespace CustomerProgramming.QualaLia
             End Set
         End Property
 
-        ''' <summary>The booked position, as the instance its project holds.</summary>
         Public Property projectPosition As ProjectPosition
             Get
-                Dim pos = GetRef(Of ProjectPosition)("projectPosition")
-                If pos IsNot Nothing AndAlso pos.project IsNot Nothing AndAlso Not pos.project.projectPositions.Any(Function(p) ReferenceEquals(p, pos)) Then
-                    pos = If(pos.project.projectPositions.Find(Function(p) p.Equals(pos)), pos)
-                    attach("projectPosition", pos)
-                End If
-                Return pos
+                Return GetRef(Of ProjectPosition)("projectPosition")
             End Get
             Set(value As ProjectPosition)
                 SetRef("projectPosition", value)

@@ -429,13 +429,14 @@ Public Class L3WiWamedTabContent
             parameters.Add(f.Value)
         Next
         Dim dateColumn = overViewType.GetProperties().FirstOrDefault(Function(p) (p.PropertyType Is GetType(Date) OrElse p.PropertyType Is GetType(Date?)) AndAlso columns.Contains(p.Name))
+        ' Whole days, whether the column holds a date or a date and time.
         If dateColumn IsNot Nothing AndAlso datePickerFrom?.SelectedDate IsNot Nothing Then
-            clauses.Add("[" & dateColumn.Name & "] >= $p" & parameters.Count)
-            parameters.Add(datePickerFrom.SelectedDate.Value.Date)
+            clauses.Add("date([" & dateColumn.Name & "]) >= date($p" & parameters.Count & ")")
+            parameters.Add(datePickerFrom.SelectedDate.Value)
         End If
         If dateColumn IsNot Nothing AndAlso datePickerTo?.SelectedDate IsNot Nothing Then
-            clauses.Add("[" & dateColumn.Name & "] < $p" & parameters.Count)
-            parameters.Add(datePickerTo.SelectedDate.Value.Date.AddDays(1))
+            clauses.Add("date([" & dateColumn.Name & "]) <= date($p" & parameters.Count & ")")
+            parameters.Add(datePickerTo.SelectedDate.Value)
         End If
         Dim searchText As String = textBoxSearchtext?.Text
         If Not String.IsNullOrEmpty(searchText) AndAlso (filterMng.forceFullTextSearch OrElse filterMng.ActiveFilters.Count = 0) Then
