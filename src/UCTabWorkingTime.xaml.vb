@@ -83,13 +83,13 @@ Public Class UCTabWorkingTime
 
     Public Overrides ReadOnly Property datePickerFrom As DatePicker
         Get
-            Return New DatePicker()
+            Return DatePickFrom
         End Get
     End Property
 
     Public Overrides ReadOnly Property datePickerTo As DatePicker
         Get
-            Return New DatePicker()
+            Return DatePickTo
         End Get
     End Property
 

@@ -11,13 +11,16 @@ Namespace HelperClasses
     Public Class MailAndFaxHelper
         Public Shared Sub CreateMail(p1 As Object, p2 As Object, p3 As Object, subject As String, recipient As String, body As String, isHtml As Boolean, p8 As Boolean, p9 As Boolean)
             Dim file As String = Path.Combine(Path.GetTempPath(), "QualaLia_" & Date.Now.ToString("yyyyMMdd_HHmmss") & ".eml")
-            IO.File.WriteAllText(file, "To: " & recipient & vbCrLf & "Subject: " & subject & vbCrLf & "X-Unsent: 1" & vbCrLf &
-                                 "Content-Type: " & If(isHtml, "text/html", "text/plain") & "; charset=utf-8" & vbCrLf & vbCrLf & body, Text.Encoding.UTF8)
+            IO.File.WriteAllText(file, "To: " & recipient & vbCrLf & "Subject: " & subject & vbCrLf & "X-Unsent: 1" & vbCrLf & "MIME-Version: 1.0" & vbCrLf &
+                                 "Content-Type: " & If(isHtml, "text/html", "text/plain") & "; charset=utf-8" & vbCrLf & vbCrLf & body, New Text.UTF8Encoding(False))
             Process.Start(file)
         End Sub
     End Class
 
     Public Class DataSearchhelper
+        ''' <summary>The mandate positions still to deliver that no project has taken, with their mandate's customer.</summary>
+        Friend Const importablePositionsSql As String = "SELECT mp.*, m.customerID FROM MandatePosition mp JOIN Mandate m ON m.MandateID = mp.mandateID WHERE mp.deliveryComplete = 0 AND mp.cancellation = 0 AND NOT EXISTS (SELECT 1 FROM Project p WHERE p.mandatePositionID = mp.MandatePositionID)"
+
         ''' <summary>Lists the rows the option asks for; the chosen row's ID goes into the TextBox before the button.</summary>
         Public Shared Sub OpenToolbarSearch(sender As Object, baseObject As BaseClassData, rootNameSpace As String, filterOption As UCSearch.FilterOption)
             Dim sql As String
@@ -26,7 +29,7 @@ Namespace HelperClasses
                 Case UCSearch.FilterOption.customerWithOpenMandates
                     sql = "SELECT c.* FROM Customer c WHERE EXISTS (SELECT 1 FROM Mandate m JOIN MandatePosition mp ON mp.mandateID = m.MandateID WHERE m.customerID = c.CustomerID AND mp.deliveryComplete = 0 AND mp.cancellation = 0)"
                 Case UCSearch.FilterOption.importableMandatePositions
-                    sql = "SELECT mp.* FROM MandatePosition mp JOIN Mandate m ON m.MandateID = mp.mandateID WHERE mp.deliveryComplete = 0 AND mp.cancellation = 0 AND NOT EXISTS (SELECT 1 FROM Project p WHERE p.mandatePositionID = mp.MandatePositionID)"
+                    sql = importablePositionsSql
                     Dim command As String = CStr(CType(sender, Button).CommandParameter)
                     If Not String.IsNullOrEmpty(command) AndAlso command.StartsWith("customerID;") Then
                         sql &= " AND m.customerID = $p0"
@@ -68,22 +71,31 @@ Public Class UCSearch
     End Enum
 End Class
 
-''' <summary>A list of the rows of a table that match a column's value; OK chooses the selected one.</summary>
+''' <summary>
+''' A list of the rows of a table that match a column's value; OK chooses the selected one. In import
+''' mode it lists the importable positions of the matching mandates, and the chosen one becomes a new project.
+''' </summary>
 Public Class UCSearchBusinessDocument
     Inherits UserControl
 
     Private ReadOnly grid As New DataGrid With {.IsReadOnly = True, .SelectionMode = DataGridSelectionMode.Single}
     Private ReadOnly table As String
+    Private ReadOnly importMode As Boolean
 
     Public ReadOnly Property WindowIcon As New Image
     Public ReadOnly Property resultObject As BaseClassData
 
-    Public Sub New(documentType As String, currentObject As BaseClassData, owner As Window, p4 As Boolean, filterColumn As String, filterValue As String, p7 As String, rootNameSpace As String, p9 As String)
-        Me.New(If(DataBaseManager.columnsOf(documentType).Contains(filterColumn),
-                  "SELECT * FROM [" & documentType & "] WHERE [" & filterColumn & "] = $p0", "SELECT * FROM [" & documentType & "]"),
+    Public Sub New(documentType As String, currentObject As BaseClassData, owner As Window, importPositions As Boolean, filterColumn As String, filterValue As String, p7 As String, rootNameSpace As String, p9 As String)
+        Me.New(searchSql(documentType, filterColumn, importPositions),
                If(filterValue.Equals("true", StringComparison.OrdinalIgnoreCase) OrElse filterValue.Equals("false", StringComparison.OrdinalIgnoreCase), CObj(Boolean.Parse(filterValue)), filterValue))
         table = documentType
+        importMode = importPositions
     End Sub
+
+    Private Shared Function searchSql(documentType As String, filterColumn As String, importPositions As Boolean) As String
+        Dim rows As String = "SELECT * FROM [" & documentType & "]" & If(DataBaseManager.columnsOf(documentType).Contains(filterColumn), " WHERE [" & filterColumn & "] = $p0", "")
+        Return If(importPositions, HelperClasses.DataSearchhelper.importablePositionsSql & " AND m.MandateID IN (SELECT MandateID FROM (" & rows & "))", rows)
+    End Function
 
     Friend Sub New(sql As String, parameter As Object)
         Dim rows As New DataTable
@@ -112,7 +124,12 @@ Public Class UCSearchBusinessDocument
         Dim row = TryCast(grid.SelectedItem, DataRowView)
         If row Is Nothing Then Return
         resultID = Convert.ToInt32(row(0))
-        If table IsNot Nothing Then _resultObject = ObjectCreationManager.getObjectByID(resultID, ObjectCreationManager.typeOfTable(table), "")
+        If importMode Then
+            _resultObject = New CustomerProgramming.QualaLia.Project(True) With {.headerText = CStr(row("description")), .customerID = CInt(row("customerID")),
+                .mandatePositionID = resultID, .targetAmount = CDec(row("amount"))}
+        ElseIf table IsNot Nothing Then
+            _resultObject = ObjectCreationManager.getObjectByID(resultID, ObjectCreationManager.typeOfTable(table), "")
+        End If
         Window.GetWindow(Me).DialogResult = True
     End Sub
 End Class

@@ -201,7 +201,7 @@ Public Class L1OverViewTabContent
 
     Public Sub SetFilters(filters As List(Of FilterManager.Filter), refresh As Boolean)
         filterMng.SetFilter(filters, False)
-        If refresh Then ActualizeFilter()
+        If refresh Then TabReloaded()
     End Sub
 
     ''' <summary>The framework's own buttons: Refresh reloads.</summary>
@@ -243,7 +243,9 @@ Public Class L1OverViewTabContent
             GlobalWindow.CreateTabContent(query)
             Return
         End If
-        Dim obj = If(TryCast(element.Tag, BaseClassData), TryCast(element.DataContext, BaseClassData))
+        ' A bound Tag that is empty opens nothing; an unbound one falls back to the DataContext.
+        Dim obj = TryCast(element.Tag, BaseClassData)
+        If obj Is Nothing AndAlso Not System.Windows.Data.BindingOperations.IsDataBound(element, FrameworkElement.TagProperty) Then obj = TryCast(element.DataContext, BaseClassData)
         While obj IsNot Nothing AndAlso Not pageOfTable.ContainsKey(obj.tableName)
             obj = obj.owner
         End While
@@ -403,12 +405,9 @@ Public Class L3WiWamedTabContent
         If refresh Then loadOverview()
     End Sub
 
-    ''' <summary>Takes the filter boxes' values as the active filters and reloads.</summary>
+    ''' <summary>Takes the filter boxes' values as the active filters and reloads; a link's filter that no box shows goes.</summary>
     Public Overrides Sub ActualizeFilter()
-        Dim boxes = filterBoxes()
-        Dim filters = boxes.Select(Function(b) New FilterManager.Filter With {.Tag = b.Name.Substring("txtFilter".Length), .Value = b.Text}).ToList
-        filters.AddRange(filterMng.ActiveFilters.Where(Function(f) Not boxes.Any(Function(b) b.Name.Substring("txtFilter".Length).Equals(f.Tag, StringComparison.OrdinalIgnoreCase))))
-        filterMng.SetFilter(filters, False)
+        filterMng.SetFilter(filterBoxes().Select(Function(b) New FilterManager.Filter With {.Tag = b.Name.Substring("txtFilter".Length), .Value = b.Text}).ToList, False)
         loadOverview()
     End Sub
 
