@@ -579,7 +579,7 @@ Public Class BDETabManager
 
     End Sub
 
-    Private Sub handleOpenTabsChanged() Handles Me.OpenTabsChanged
+    Friend Sub handleOpenTabsChanged() Handles Me.OpenTabsChanged
         ' Nothing is saved before the initial tabs are restored, so the startup sequence cannot
         ' overwrite the last session.
         If tabsInitialized Then
@@ -1483,18 +1483,20 @@ Public Class BDETabManager
     End Function
 
     ''' <summary>
-    ''' Opens a window with a new TabControl for detached tabs, served by the main ribbon. The window
+    ''' Opens a window with its own ribbon above a new TabControl for detached tabs. The window
     ''' closes when its last tab leaves, and closing it docks its tabs back on the left.
     ''' </summary>
     Private Function createDetachedTabControl(location As TabLocation) As WawiTabControl
         Dim detachedTabControl As New TabControl With {.Name = "T" & location.ToString & _tabControls.Count}
-        Dim detachedWindow As New Window With {.Title = "QualaLia", .Width = 1000, .Height = 700, .Content = detachedTabControl, .AllowDrop = True, .Owner = CType(_globalwindow, Window)}
-        Dim detachedWawi As New WawiTabControl(location, detachedTabControl, tabctrlLeft.RibbonWiwamed)
+        Dim detachedRibbon As New UCRibbon
+        Dim detachedPanel As New DockPanel
+        DockPanel.SetDock(detachedRibbon, Dock.Top)
+        detachedPanel.Children.Add(detachedRibbon)
+        detachedPanel.Children.Add(detachedTabControl)
+        Dim detachedWindow As New Window With {.Title = "QualaLia", .Width = 1000, .Height = 700, .Content = detachedPanel, .AllowDrop = True, .Owner = CType(_globalwindow, Window)}
+        Dim detachedWawi As New WawiTabControl(location, detachedTabControl, detachedRibbon)
         _tabControls.Add(detachedWawi)
         initWawiTabControl(detachedWawi)
-        ' The main ribbon's clicks are already delegated once; the new control must not do it again.
-        RemoveHandler tabctrlLeft.RibbonWiwamed.RibbonButtonClickRequested, AddressOf delegateRibbonButtonEvents
-        RemoveHandler tabctrlLeft.RibbonWiwamed.QuickAccessMenuClickRequested, AddressOf handleQuickAccessMenuClick
         Dim isClosing As Boolean = False
         AddHandler CType(detachedTabControl.Items, System.Collections.Specialized.INotifyCollectionChanged).CollectionChanged,
             Sub()
@@ -1697,20 +1699,14 @@ Public Class BDETabManager
         If TypeOf sender Is TabControl Then
             Dim TabCntrl As TabControl = CType(sender, TabControl)
             Dim OBJECT_tabctrl As WawiTabControl = _tabControls.Find(Function(tmp As WawiTabControl) tmp.TabControl.Name = TabCntrl.Name)
-            Dim selectentIndex As Integer
-            If e.RemovedItems.Count > 0 Then
-                ' This stores the index of the previously selected item, not the new one. If that
-                ' item was already removed from Items, IndexOf gives -1 and the ribbon is not
-                ' adapted below.
-                selectentIndex = TabCntrl.Items.IndexOf(e.RemovedItems(0))
-            Else
-                selectentIndex = 0
-            End If
-            If OBJECT_tabctrl.LastSelectedIndex <> selectentIndex AndAlso selectentIndex >= 0 Then
+            Dim selectentIndex As Integer = TabCntrl.SelectedIndex
+            ' A cleared selection (-1, the selected tab was closed) is stored too, so that the tab
+            ' selected next adapts the ribbon even when it takes the same index.
+            If OBJECT_tabctrl.LastSelectedIndex <> selectentIndex Then
                 '1. store the last selectedindex
                 OBJECT_tabctrl.LastSelectedIndex = selectentIndex
                 '2. Adapt Ribbon menu
-                AdaptRibbonMenuToCurrentTab(TabCntrl)
+                If selectentIndex >= 0 Then AdaptRibbonMenuToCurrentTab(TabCntrl)
             End If
             ' Marked handled so enclosing elements do not react to the tab switch again.
             e.Handled = True
@@ -1960,6 +1956,8 @@ Public Class BDETabManager
         ' Empty detached controls are dropped from the list, while Left and Right stay registered
         ' even when empty.
         _tabControls.RemoveAll(Function(x As WawiTabControl) x.TabControl.Items.Count = 0 AndAlso (x.Location = TabLocation.DetachedShared OrElse x.Location = TabLocation.DetachedSingle))
+        ' The focus goes back to the left area when its area was dropped.
+        If Not _tabControls.Contains(_tabControlInFocus) Then _tabControlInFocus = tabctrlLeft
         If Not IsNothing(tabctrlLeft) AndAlso Not IsNothing(tabctrlRight) Then
             ' The splitter shows only when both the left and the right control are visible.
             If tabctrlLeft.TabControl.Visibility = Visibility.Visible AndAlso tabctrlRight.TabControl.Visibility = Visibility.Visible Then

@@ -18,7 +18,8 @@ Public Class frmBDEMain
 
     Private Sub frmBDEMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If tabManager IsNot Nothing Then Return
-        For Each tag As String In BDETabManager.Tags(ObjectCreationManager.defaultRootNameSpace)
+        ' The update page is opened by the update check, not from the navigation.
+        For Each tag As String In BDETabManager.Tags(ObjectCreationManager.defaultRootNameSpace).Where(Function(t) t <> ACLs.ACLResource.TagResource.updateOverview.ToString)
             Dim navigationButton As New Button With {.Tag = tag, .Content = BDETabManager.TabTitle(tag), .Margin = New Thickness(2)}
             AddHandler navigationButton.Click, Sub(button As Object, args As RoutedEventArgs) CreateTabContent(CStr(CType(button, Button).Tag))
             spNavigation.Children.Add(navigationButton)
@@ -29,10 +30,21 @@ Public Class frmBDEMain
         tabManager = New BDETabManager(Me, tabControls, splitterVertical)
     End Sub
 
-    ''' <summary>Tablet mode gives the page the room: ribbon minimised, navigation collapsed.</summary>
+    ''' <summary>Tablet mode gives the page the room: ribbon minimised, navigation folded but reachable.</summary>
     Public Sub toggleTabletMode(isTabletMode As Boolean)
         ribbon.IsMinimized = isTabletMode
-        GridLeftNavigation.Visibility = If(isTabletMode, Visibility.Collapsed, Visibility.Visible)
+        expNavigation.IsExpanded = Not isTabletMode
+    End Sub
+
+    ''' <summary>A tab area that the manager collapses gives its width to the other.</summary>
+    Private Sub tabArea_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles tabctrlLeft.IsVisibleChanged, tabctrlRight.IsVisibleChanged
+        Dim area = CType(sender, TabControl)
+        gridTabAreas.ColumnDefinitions(Grid.GetColumn(area)).Width = If(area.Visibility = Visibility.Visible, New GridLength(1, GridUnitType.Star), New GridLength(0))
+    End Sub
+
+    ''' <summary>The open tabs and their filters are saved for the next start.</summary>
+    Private Sub frmBDEMain_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
+        tabManager?.handleOpenTabsChanged()
     End Sub
 
     Public Function CreateTabContent(tag As String, Optional objectToSet As BaseClassData = Nothing) As TabItem Implements IfrmMain.CreateTabContent

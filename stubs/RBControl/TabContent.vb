@@ -252,10 +252,10 @@ Public Class L1OverViewTabContent
         If obj IsNot Nothing Then GlobalWindow.openTabPage(obj, pageOfTable(obj.tableName))
     End Sub
 
-    ''' <summary>The main window's ribbon buttons named "rbbtn" &amp; tag.</summary>
+    ''' <summary>The ribbon buttons named "rbbtn" &amp; tag of the page's own window (the main one while it has none).</summary>
     Protected ReadOnly Property RibbonButtons(tag As String) As List(Of FrameworkElement)
         Get
-            Return logicalDescendants(Application.Current?.MainWindow).OfType(Of FrameworkElement).Where(Function(e) e.Name.StartsWith("rbbtn" & tag, StringComparison.OrdinalIgnoreCase)).ToList
+            Return logicalDescendants(If(Window.GetWindow(Me), Application.Current?.MainWindow)).OfType(Of FrameworkElement).Where(Function(e) e.Name.StartsWith("rbbtn" & tag, StringComparison.OrdinalIgnoreCase)).ToList
         End Get
     End Property
 
