@@ -462,7 +462,7 @@ Public Class BDETabManager
                 End If
             End If
         Catch ex As Exception
-            logError(ex, "An error occured following a RibbonButton click. InnerException:" & ex.InnerException.Message, True, False)
+            logError(ex, "An error occured following a RibbonButton click. InnerException:" & If(ex.InnerException, ex).Message, True, False)
         End Try
     End Sub
 
@@ -1390,7 +1390,7 @@ Public Class BDETabManager
         Set(value As WawiTabControl)
             ' Nothing leaves the focus unchanged.
             If Not IsNothing(value) Then
-                If (Not _tabControlInFocus.Equals(value)) Then
+                If (Not Object.Equals(_tabControlInFocus, value)) Then
                     _tabControlInFocus = value
                 End If
                 ' Setting focus also makes a collapsed control visible, so focusing a control

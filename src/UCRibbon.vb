@@ -41,9 +41,10 @@ Public Class UCRibbon
 
             'Zu ladenden Design festlegen
             Select Case Value
-                ' Gray and Orange leave the current brushes unchanged, so switching back from
-                ' Green keeps the green colours.
+                ' Gray restores the default brushes. Orange leaves the current brushes unchanged.
                 Case RibbonColoring.Gray
+                    Me.ClearValue(BackgroundProperty)
+                    Me.ClearValue(BorderBrushProperty)
                 Case RibbonColoring.Green
                     Me.Background = CType(converter.ConvertFrom("#FF9DEB7C"), System.Windows.Media.Brush)
                     Me.BorderBrush = CType(converter.ConvertFrom("#FFA5E194"), System.Windows.Media.Brush)

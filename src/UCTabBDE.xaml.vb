@@ -372,6 +372,7 @@ Public Class UCTabBDE
             lblSelectProjectPosInfo.Content = "Kein Projekt ausgewählt"
             txtProjBookingArticleInternalDesc.Text = ""
             txtProjBookingPosInternalDesc.Text = ""
+            txtProjBookingArticleProductionNotice.Text = ""
         End If
     End Sub
     ''' <summary>
@@ -542,13 +543,14 @@ Public Class UCTabBDE
                     projWorkingTime = New CustomerProgramming.QualaLia.ProjectWorkingTime
                     projWorkingTime.BeginNestedEdit(baseUser, False, True, False)
                 End If
-                ' Decimal.Parse uses the current culture. Non-numeric input throws, and the catch
-                ' below logs it.
-                ' An updated booking replaces its earlier amount on the position.
+                ' Decimal.Parse uses the current culture. Non-numeric input throws before any amount
+                ' is changed, and the catch below logs it.
+                projWorkingTime.scrapAmount = Decimal.Parse(txtProjBookingPosScrapAmount.Text)
+                ' An updated booking takes its earlier amount back from the position it was added to.
                 Dim previousAmount As Decimal = projWorkingTime.amount
                 projWorkingTime.amount = Decimal.Parse(txtProjBookingPosAmount.Text)
-                projPos.amount += projWorkingTime.amount - previousAmount
-                projWorkingTime.scrapAmount = Decimal.Parse(txtProjBookingPosScrapAmount.Text)
+                If Not IsNothing(projWorkingTime.projectPosition) Then projWorkingTime.projectPosition.amount -= previousAmount
+                projPos.amount += projWorkingTime.amount
                 projWorkingTime.projectPosition = projPos
                 projWorkingTime.workingTime = workingTime
                 If Not workingTime.projectWorkingTimeList.Contains(projWorkingTime) Then workingTime.projectWorkingTimeList.Add(projWorkingTime)
@@ -769,6 +771,11 @@ Public Class UCTabBDE
                 If obj.editMode Then obj.CancelEdit(obj.editedByObject)
             Next
         Catch ex As Exception
+            ' The reductions made before the failure are undone, so that a retry starts from the
+            ' stored amounts. The approved amounts that were typed stay.
+            For Each proWrkTime In scrapApprovalList
+                If Not IsNothing(proWrkTime.projectPosition) AndAlso Not IsNothing(proWrkTime.projectPosition.project) AndAlso proWrkTime.projectPosition.project.editMode Then proWrkTime.projectPosition.project.CancelEdit(proWrkTime.projectPosition.project.editedByObject)
+            Next
             MessageBox.Show("Ausschussfreigabe kann nicht gespeichert werden: " & ex.Message, "Ausschussfreigabe fehlgeschlagen", MessageBoxButton.OK)
             LogManager.logError(ex, "Ausschussfreigabe fehlgeschlagen.", True, False)
         End Try

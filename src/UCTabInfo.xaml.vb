@@ -20,18 +20,21 @@ Partial Public Class UCTabInfo
     ''' <summary>
     ''' While the ACL is not yet initialized, refreshContent runs once now to show the placeholder
     ''' and again when ACLInitialized fires. That event may come from another thread, which
-    ''' refreshContent handles.
+    ''' refreshContent handles. The handler is added once and removes itself when it has run.
     ''' </summary>
     Private Sub Me_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         If ACLs.ACLManager.isACLInitialized(ObjectCreationManager.defaultRootNameSpace) Then
             Me.refreshContent()
         Else
-            AddHandler ACLs.ACLManager.ACLInitialized,
-                Sub(rootNameSpace As String)
-                    refreshContent()
-                End Sub
+            RemoveHandler ACLs.ACLManager.ACLInitialized, AddressOf ACLManager_ACLInitialized
+            AddHandler ACLs.ACLManager.ACLInitialized, AddressOf ACLManager_ACLInitialized
             refreshContent()
         End If
+    End Sub
+
+    Private Sub ACLManager_ACLInitialized(rootNameSpace As String)
+        RemoveHandler ACLs.ACLManager.ACLInitialized, AddressOf ACLManager_ACLInitialized
+        refreshContent()
     End Sub
 
     Protected Overrides Sub refreshContent()
@@ -128,7 +131,8 @@ Partial Public Class UCTabInfo
             If TypeOf sender Is RibbonButtonWiWaMed _
                 AndAlso DirectCast(sender, RibbonButtonWiWaMed).RibbonButtonType = ButtonTypeWiwamed.Refresh Then
                 refreshContent()
-            ElseIf DirectCast(sender, RibbonButtonWiWaMed).RibbonButtonType = ButtonTypeWiwamed.IwiwaDocumentation Then
+            ElseIf TypeOf sender Is RibbonButtonWiWaMed _
+                AndAlso DirectCast(sender, RibbonButtonWiWaMed).RibbonButtonType = ButtonTypeWiwamed.IwiwaDocumentation Then
                 OpenWebsiteCommand.OpenWebsite("http://software.vendor.example/WiWaMedNG_Benutzerhandbuch.pdf")
             End If
         End If
