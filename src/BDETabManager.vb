@@ -65,9 +65,9 @@ Public Class BDETabManager
                     If IsNothing(TagToContent(current).Icon) Then
                         ' Icons come from the resource key "DrawingIcon.Tag." plus the tag. A
                         ' missing resource leaves Icon as Nothing.
-                        Dim iconUri As ImageSource = CType(Application.Current.TryFindResource("DrawingIcon.Tag." & current), ImageSource)
-                        If Not IsNothing(iconUri) Then
-                            TagToContent(current).Icon = iconUri
+                        Dim icon As ImageSource = CType(Application.Current.TryFindResource("DrawingIcon.Tag." & current), ImageSource)
+                        If Not IsNothing(icon) Then
+                            TagToContent(current).Icon = icon
                         End If
                     End If
                 Next
@@ -815,7 +815,7 @@ Public Class BDETabManager
                                     ' Otherwise it is the reverse, and all groups but NoActions
                                     ' are enabled.
                                     If tempDetailEditMode Then
-                                        For Each tmpgroup As RibbonGroupWiWaMed In CType(RibbonTab, RibbonTabWiWaMed).Items
+                                        For Each tmpgroup As RibbonGroupWiWaMed In RibbonTab.Items
                                             'hide all groups but no active
                                             Select Case tmpgroup.RibbonGroupType
                                                 Case RBControl.RibbonGroupWiWaMed.RibbonGroupTypes.NoActions
@@ -826,7 +826,7 @@ Public Class BDETabManager
                                             End Select
                                         Next
                                     Else
-                                        For Each tmpgroup As RibbonGroupWiWaMed In CType(RibbonTab, RibbonTabWiWaMed).Items
+                                        For Each tmpgroup As RibbonGroupWiWaMed In RibbonTab.Items
                                             'hide all groups but no active
                                             Select Case tmpgroup.RibbonGroupType
                                                 Case RBControl.RibbonGroupWiWaMed.RibbonGroupTypes.NoActions
@@ -920,15 +920,15 @@ Public Class BDETabManager
                     End If
 
                     Dim currenttabItems As List(Of TabItem) = TabManagement.AllTabItems(tabTag)
-                    For Each tmpittem As TabItem In currenttabItems
-                        Dim tmpcontent As L1OverViewTabContent = TryCast(tmpittem.Content, L1OverViewTabContent)
+                    For Each tmpitem As TabItem In currenttabItems
+                        Dim tmpcontent As L1OverViewTabContent = TryCast(tmpitem.Content, L1OverViewTabContent)
                         If Not IsNothing(tmpcontent) AndAlso
                             Not IsNothing(tmpcontent.baseObject) Then
                             ' Nullable comparison: when cval is Nothing the result is Nothing,
                             ' which If treats as False. An object without an ID therefore never
                             ' reuses an open tab.
                             If tmpcontent.baseObject.ID = cval Then
-                                item = initializeTabItemMAIN(tmpittem, filist, baseClassObj)
+                                item = initializeTabItemMAIN(tmpitem, filist, baseClassObj)
                                 Return item
                             End If
                         End If
@@ -1158,7 +1158,7 @@ Public Class BDETabManager
                         ' wherever it appears. If no part has it, currentTag stays "" and the tag
                         ' check below rejects it.
                         If tmpsubstring.Contains("TabPage") Then
-                            currentTag = CStr(tmpsubstring.Substring(tmpsubstring.IndexOf("=") + 1))
+                            currentTag = tmpsubstring.Substring(tmpsubstring.IndexOf("=") + 1)
                         ElseIf tmpsubstring.Contains("=") AndAlso Not tmpsubstring.EndsWith("=") Then
                             ' Parts of the form key=value become filters. Example:
                             ' "TabPage=Projects;ProjectsID=7" opens Projects with the filter
@@ -1170,7 +1170,7 @@ Public Class BDETabManager
                         End If
                     Next
                 Else
-                    currentTag = CStr(buttonTag)
+                    currentTag = buttonTag
                 End If
 
                 ' updateOverview, RbUpdate and Info skip the tag, guest and ACL checks below
@@ -1527,10 +1527,10 @@ Public Class BDETabManager
             Return False
         Else
             ' Tab items handled here must have a UCTabHeaderBDE header, or the cast throws.
-            Dim ctinfo As UCTabHeaderBDE = CType(tabIt.Header, UCTabHeaderBDE)
+            Dim tabHeader As UCTabHeaderBDE = CType(tabIt.Header, UCTabHeaderBDE)
             ' The header is told its new location before the move, because its title depends on
             ' it.
-            ctinfo.TabLocation = targetWawiTC.Location
+            tabHeader.TabLocation = targetWawiTC.Location
             If Not IsNothing(tabIt.Parent) Then
                 Dim sourceTabCtrl As TabControl = Nothing
                 For Each tc As WawiTabControl In _tabControls
@@ -1564,7 +1564,7 @@ Public Class BDETabManager
             If targetWawiTC.TabControl.Items.Count = 1 Then
                 ' Set again for the first tab, because the detached location may have just changed
                 ' above.
-                ctinfo.TabLocation = targetWawiTC.Location 'needed for title
+                tabHeader.TabLocation = targetWawiTC.Location 'needed for title
                 tabIt.IsSelected = True
             End If
             showHideTabControls()
@@ -1619,9 +1619,9 @@ Public Class BDETabManager
         ' Every collapsed item in every control is removed, not only those of the closed tag.
         For t As Integer = _tabControls.Count - 1 To 0 Step -1
 
-            Dim currentTabczntrl As WawiTabControl = _tabControls(t)
+            Dim currentTabCntrl As WawiTabControl = _tabControls(t)
 
-            Dim objectTabctrl As TabControl = currentTabczntrl.TabControl
+            Dim objectTabctrl As TabControl = currentTabCntrl.TabControl
 
 
             For Each item As TabItem In objectTabctrl.Items
@@ -1677,7 +1677,6 @@ Public Class BDETabManager
         If item.Visibility = Windows.Visibility.Visible AndAlso
             Not IsNothing(item.Parent) AndAlso
             TypeOf item.Parent Is TabControl Then
-            Dim TabCtrl As TabControl = CType(item.Parent, TabControl)
             If item.Visibility = Windows.Visibility.Visible Then
                 Return True
             End If
@@ -1698,15 +1697,15 @@ Public Class BDETabManager
         If Not checkIfCorrectSender(sender, e) Then Exit Sub
         If TypeOf sender Is TabControl Then
             Dim TabCntrl As TabControl = CType(sender, TabControl)
-            Dim OBJECT_tabctrl As WawiTabControl = _tabControls.Find(Function(tmp As WawiTabControl) tmp.TabControl.Name = TabCntrl.Name)
-            Dim selectentIndex As Integer = TabCntrl.SelectedIndex
+            Dim wawiTabCntrl As WawiTabControl = _tabControls.Find(Function(tmp As WawiTabControl) tmp.TabControl.Name = TabCntrl.Name)
+            Dim selectedIndex As Integer = TabCntrl.SelectedIndex
             ' A cleared selection (-1, the selected tab was closed) is stored too, so that the tab
             ' selected next adapts the ribbon even when it takes the same index.
-            If OBJECT_tabctrl.LastSelectedIndex <> selectentIndex Then
+            If wawiTabCntrl.LastSelectedIndex <> selectedIndex Then
                 '1. store the last selectedindex
-                OBJECT_tabctrl.LastSelectedIndex = selectentIndex
+                wawiTabCntrl.LastSelectedIndex = selectedIndex
                 '2. Adapt Ribbon menu
-                If selectentIndex >= 0 Then AdaptRibbonMenuToCurrentTab(TabCntrl)
+                If selectedIndex >= 0 Then AdaptRibbonMenuToCurrentTab(TabCntrl)
             End If
             ' Marked handled so enclosing elements do not react to the tab switch again.
             e.Handled = True
@@ -1827,7 +1826,7 @@ Public Class BDETabManager
                             ' Dropping onto the main window while the tab already lives in the
                             ' left control means "tear it off", so it is detached instead of
                             ' moved.
-                            If CType(targetTabctrl, DependencyObject).Equals(parentTabCTL) Then
+                            If targetTabctrl.Equals(parentTabCTL) Then
                                 'detach
                                 moveTabItem(movingThisTab, TabLocation.DetachedSingle)
 

@@ -163,7 +163,7 @@ Public Class UCRibbon
                                 rbtn.IsEnabled = ELOConnectionConfig.EnableELO
                                 ' A group whose only item is the publish button is collapsed when
                                 ' the archive is off. Larger groups stay visible.
-                                If CType(item, RibbonGroupWiWaMed).Items.Count = 1 Then
+                                If item.Items.Count = 1 Then
 
                                     item.Visibility = If(ELOConnectionConfig.EnableELO, Visibility.Visible, Visibility.Collapsed)
                                 End If
