@@ -353,11 +353,11 @@ Public Class UCTabBDE
         TabReloaded()
     End Sub
 
-    Private Sub dgReadOnlyProjects_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgProjects.SelectionChanged
+    Private Sub dgProjects_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgProjects.SelectionChanged
 
     End Sub
 
-    Private Sub dgPositionEdit_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgProjPositions.SelectionChanged
+    Private Sub dgProjPositions_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgProjPositions.SelectionChanged
         If Not IsNothing(selectedProjectPos) Then
             lblSelectProjectPosInfo.Content = selectedProjectPos.project.translatedFullDocumentName & ", Position " & selectedProjectPos.position & " - " & selectedProjectPos.description
             txtProjBookingArticleInternalDesc.Text = selectedProjectPos.project.articleProp.internalDescription
@@ -400,7 +400,7 @@ Public Class UCTabBDE
     ''' sets pauseType 1 and the unpaid button sets 0.
     ''' </summary>
     Private Sub clockPause(sender As Object, e As RoutedEventArgs)
-        Dim isPaid = If(Object.Equals(sender, BtnClockPausePaid), True, False)
+        Dim isPaid = Object.Equals(sender, BtnClockPausePaid)
         If Not IsNothing(baseUser) AndAlso baseUser.isClockedIn AndAlso Not IsNothing(baseUser.currentWorkingTime) AndAlso IsNothing(baseUser.currentWorkingTime.parentWorkingTime) Then
             Dim workingTime As New CustomerProgramming.QualaLia.WorkingTime(True)
             workingTime.BeginEdit(workingTime)
@@ -877,7 +877,7 @@ Public Class UCTabBDE
     Private Sub txtSelectUser_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles txtSelectUser.IsVisibleChanged
         If txtSelectUser.IsVisible AndAlso txtSelectUser.Password.Length = 0 Then txtSelectUser.Focus()
     End Sub
-    Private Sub txtScrapApprovedScrapAmount_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles txtScrapApprovedBound.IsVisibleChanged
+    Private Sub txtScrapApprovedBound_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles txtScrapApprovedBound.IsVisibleChanged
         If txtScrapApprovedBound.IsVisible AndAlso txtScrapApprovedBound.Text.Length = 0 Then txtScrapApprovedBound.Focus()
     End Sub
 

@@ -8,22 +8,22 @@ Public Class UCTabHeaderBDE
 
     Inherits System.Windows.Controls.UserControl
 
-    Private _tabitemState As BDETabManager.TabLocation
+    Private _tabLocation As BDETabManager.TabLocation
     Property TabLocation() As BDETabManager.TabLocation
 
         Get
-            Return _tabitemState
+            Return _tabLocation
         End Get
 
         Set(value As BDETabManager.TabLocation)
 
-            _tabitemState = value
+            _tabLocation = value
 
             'Hier je nach state die dynamic resources ändern -> Entsprechende Menüs anzeigen
             Try
                 ' Each location gets its own menu. A single detached tab has no "close others",
                 ' and only the right side offers moving. Any other value keeps the previous menu.
-                Select Case _tabitemState
+                Select Case _tabLocation
                     Case BDETabManager.TabLocation.Left
                         UCTabStackP.ContextMenu = FindResource("ContextMenuTabCtrlLeft")
                     Case BDETabManager.TabLocation.Right
@@ -99,22 +99,22 @@ Public Class UCTabHeaderBDE
 
     Private Function getParentTabPage() As TabItem
 
-        Dim parentTag As DependencyObject = Me.Parent
+        Dim parentElement As DependencyObject = Me.Parent
 
         'Test, ob auch wirklich relevantes Tabpage 
         Try
-            If Not IsNothing(parentTag) Then
-                If (Not IsNothing(parentTag)) AndAlso
-                    (parentTag.GetType = GetType(TabItem)) Then
-                    Return CType(parentTag, TabItem)
+            If Not IsNothing(parentElement) Then
+                If (Not IsNothing(parentElement)) AndAlso
+                    (parentElement.GetType = GetType(TabItem)) Then
+                    Return CType(parentElement, TabItem)
                 Else
-                    Throw New Exception("Fehler beim Finden vom parentTab in TabHeader: Parent ist kein TabItem sondern " & parentTag.GetType.ToString)
+                    Throw New Exception("Fehler beim Finden vom parentTab in TabHeader: Parent ist kein TabItem sondern " & parentElement.GetType.ToString)
                 End If
             End If
         Catch ex As Exception
             ' The error is logged and Nothing is returned, so the context-menu requests below can
             ' pass Nothing as the tab.
-            LogManager.logFatalError(ex, "Fehler beim Finden vom parentTab in TabHeader: Parent ist kein TabItem sondern " & If(Not IsNothing(parentTag), parentTag.GetType.ToString, " ist nothing."), True)
+            LogManager.logFatalError(ex, "Fehler beim Finden vom parentTab in TabHeader: Parent ist kein TabItem sondern " & If(Not IsNothing(parentElement), parentElement.GetType.ToString, " ist nothing."), True)
         End Try
 
         'Wenn kein gültiges Tabpage gefunden, gib null zurück
@@ -270,10 +270,10 @@ Public Class UCTabHeaderBDE
     End Sub
 
     ''' <summary>
-    ''' Handles MouseUp despite its name. Only a released middle button closes the tab; other
-    ''' buttons stay unhandled so the right-click context menu still opens.
+    ''' Only a released middle button closes the tab; other buttons stay unhandled so the
+    ''' right-click context menu still opens.
     ''' </summary>
-    Private Sub UCTabStackP_KeyDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles UCTabStackP.MouseUp
+    Private Sub UCTabStackP_MouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles UCTabStackP.MouseUp
         If e.ChangedButton = Input.MouseButton.Middle AndAlso
         e.ButtonState = Input.MouseButtonState.Released Then
 

@@ -15,7 +15,7 @@ Public Class UCTabProject
 #Region "Properties"
 
     Private _currentUser As BDEUser
-    Private didInitializiation As Boolean = False
+    Private didInitialization As Boolean = False
 
     Private Property currentUser As BDEUser
         Get
@@ -55,7 +55,7 @@ Public Class UCTabProject
     End Property
     Public Overrides ReadOnly Property RootNameSpace As String
         Get
-            Return Configs.QualaLiaConfig.RootNameSpace.ToString
+            Return Configs.QualaLiaConfig.RootNameSpace
         End Get
     End Property
 
@@ -490,22 +490,22 @@ Public Class UCTabProject
         If Not ComponentModel.DesignerProperties.GetIsInDesignMode(Me) Then
             ' The flag is set only after a successful run. If the close-update or the reload
             ' fails, the whole step is tried again on the next Loaded event.
-            If Not didInitializiation Then
+            If Not didInitialization Then
                 Try
                     'updatestatement um projekte auf geschlossen zu setzen bei denen bereits die aufrtragsposition storniert wurde, es ist effektiver dies immer, anstatt regelmäßig das geschlossen flag in der liste zu überprüfen
-                    Dim selectExecutableProjects = $"SELECT DISTINCT ProjectID FROM Project as P LEFT JOIN MandatePosition as MP on MP.MandatePositionID = P.MandatePositionID WHERE P.Closed = 0 AND MP.Cancellation = 1"
+                    Dim selectProjectsToClose = $"SELECT DISTINCT ProjectID FROM Project as P LEFT JOIN MandatePosition as MP on MP.MandatePositionID = P.MandatePositionID WHERE P.Closed = 0 AND MP.Cancellation = 1"
                     ' The same select text is reused as the subquery of the UPDATE below. Changing
                     ' it changes both statements.
-                    Dim affectedProjects = ObjectCreationManager.ExecuteCommandAndReturnIDs(selectExecutableProjects, RootNameSpace, IsolationLevel.ReadCommitted)
+                    Dim affectedProjects = ObjectCreationManager.ExecuteCommandAndReturnIDs(selectProjectsToClose, RootNameSpace, IsolationLevel.ReadCommitted)
                     If affectedProjects.Count > 0 Then
                         'wir bebachten und selecten die projekte, da dann current user und modifieddate richtig gesetzt wird
                         'man könnte dasgleiche ergebnis erzielen indem man den selectstatement oben mit "update p" anfängt, dann kann man den zweiten update an der stelle weglassen, diese sqlquery würde aber nicht gut genug aufgelöst in log, daher vesion mit zweitem statement
-                        ObjectCreationManager.ExecuteCommandAndReturnIDs($"UPDATE Project SET Closed = 1 WHERE ProjectID IN ({selectExecutableProjects})", RootNameSpace, IsolationLevel.ReadCommitted)
+                        ObjectCreationManager.ExecuteCommandAndReturnIDs($"UPDATE Project SET Closed = 1 WHERE ProjectID IN ({selectProjectsToClose})", RootNameSpace, IsolationLevel.ReadCommitted)
                         LogManager.logInfoMessageBox($"Folgende Projekte wurden geschlossen da die zugehörige die Auftragsposition storniert wurde: {String.Join(", ", affectedProjects)}{Environment.NewLine}Starten Sie das Programm neu um die aktualisierte Liste zu sehen.", "Info")
                     End If
 
                     TabReloaded()
-                    didInitializiation = True
+                    didInitialization = True
                 Catch ex As Exception
                     LogManager.logError(ex, "Could not initialize UserFilter. ", True)
                 End Try
@@ -523,7 +523,7 @@ Public Class UCTabProject
                 ' catch block logs that.
                 If filterMng.ActiveFilters.Count = 0 Then
                     'must be retained default sorting is given
-                    Dim sortedItems = CType(dgvOverview, IEnumerable).Cast(Of Project)().ToList().OrderBy(Function(x) x.closed).ThenBy(Function(x) x.dueTo).Cast(Of BaseClassData)().ToList()
+                    Dim sortedItems = dgvOverview.Cast(Of Project)().ToList().OrderBy(Function(x) x.closed).ThenBy(Function(x) x.dueTo).Cast(Of BaseClassData)().ToList()
                     dgvOverview = New ObservableCollection(Of BaseClassData)(sortedItems)
                     datagridOverview.ItemsSource = dgvOverview
                     datagridOverview.SelectedIndex = 0
